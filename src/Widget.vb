@@ -44,13 +44,16 @@ Public Class Widget
 
     Public Sub LoadWidget(ByVal PathSettingsFile As String)
         Try
+            DirWidget = System.IO.Path.GetDirectoryName(PathSettingsFile)
+            WidthWidget = 100
+            HeightWidget = 50
             ' Scales against a 480x640 reference and takes the larger ratio. For example, a
             ' 240x320 screen gives Max(480/240, 640/320) = 2.
             DimScale = Math.Max(480 / Math.Min(Screen.PrimaryScreen.Bounds.Width, Screen.PrimaryScreen.Bounds.Height), 640 / Math.Max(Screen.PrimaryScreen.Bounds.Width, Screen.PrimaryScreen.Bounds.Height))
-            bgBattery = New Bitmap(DirWidget & "\gfx\bg.png")
-            bgRed = New Bitmap(DirWidget & "\gfx\red.png")
-            bgYellow = New Bitmap(DirWidget & "\gfx\yellow.png")
-            bgGreen = New Bitmap(DirWidget & "\gfx\green.png")
+            bgBattery = New Bitmap(DirWidget & "/gfx/bg.png")
+            bgRed = New Bitmap(DirWidget & "/gfx/red.png")
+            bgYellow = New Bitmap(DirWidget & "/gfx/yellow.png")
+            bgGreen = New Bitmap(DirWidget & "/gfx/green.png")
             fntBattery = New Font("Arial", 10 * DimScale, FontStyle.Bold)
             StrForm.Alignment = StringAlignment.Center
         Catch ex As Exception
