@@ -66,19 +66,10 @@ Public Class WidgetTests
         Return x - 3
     End Function
 
-    ' The bounds of the text: the near-white pixels.
-    Private Function TextBounds(Target As Bitmap) As Rectangle
-        Dim Left As Integer = 100, Top As Integer = 50, Right As Integer = -1, Bottom As Integer = -1
-        For x As Integer = 0 To 99
-            For y As Integer = 0 To 49
-                Dim c As Color = Target.GetPixel(x, y)
-                If c.R >= 192 AndAlso c.G >= 192 AndAlso c.B >= 192 Then
-                    Left = Math.Min(Left, x) : Right = Math.Max(Right, x)
-                    Top = Math.Min(Top, y) : Bottom = Math.Max(Bottom, y)
-                End If
-            Next
-        Next
-        Return Rectangle.FromLTRB(Left, Top, Right + 1, Bottom + 1)
+    ' The text's pixels: the near-white ones.
+    Private Function TextPixels(Target As Bitmap) As Point()
+        Return (From i In Enumerable.Range(0, 5000) Let c = Target.GetPixel(i Mod 100, i \ 100)
+                Where c.R >= 192 AndAlso c.G >= 192 AndAlso c.B >= 192 Select New Point(i Mod 100, i \ 100)).ToArray()
     End Function
 
     <Fact>
@@ -87,8 +78,7 @@ Public Class WidgetTests
         Assert.Equal(45, BarWidth(Target, Color.Yellow))
         Assert.True(IsColor(Target, 0, 0, HostColor))
         Assert.True(IsColor(Target, 80, 40, HostColor))
-        Dim Text As Rectangle = TextBounds(Target)
-        Assert.InRange(Text.Left + Text.Width / 2, 48, 52)
+        Assert.InRange(TextPixels(Target).Average(Function(p) p.X), 48, 52)
         Assert.Contains(Color.Black.ToArgb(), Enumerable.Range(0, 5000).Select(Function(i) Target.GetPixel(i Mod 100, i \ 100).ToArgb()))
     End Sub
 
@@ -110,8 +100,8 @@ Public Class WidgetTests
     Public Sub ChargingSweepsTheBarAndSaysSo()
         Dim Target As Bitmap = DrawLevel(80, "Charging")
         Assert.InRange(BarWidth(Target, Color.Lime), 1, 71)
-        Dim Text As Rectangle = TextBounds(Target), LevelText As Rectangle = TextBounds(DrawLevel(80, "Discharging"))
-        Assert.True(Text.Width > LevelText.Width AndAlso Text.Height > LevelText.Height)
+        Dim Text As Point() = TextPixels(Target), LevelText As Point() = TextPixels(DrawLevel(80, "Discharging"))
+        Assert.True(Text.Min(Function(p) p.X) < LevelText.Min(Function(p) p.X) AndAlso Text.Max(Function(p) p.Y) > LevelText.Max(Function(p) p.Y))
     End Sub
 
     <Fact>
