@@ -69,11 +69,15 @@ Public Class Widget
                 If onCharge Then
                     ' A new Font is created only when the size must change, not on every refresh.
                     If fntBattery.Size <> 6 * DimScale Then
+                        Dim fntOld As Font = fntBattery
                         fntBattery = New System.Drawing.Font(fntBattery.Name, 6 * DimScale, fntBattery.Style)
+                        fntOld.Dispose()
                     End If
                 Else
                     If fntBattery.Size <> 10 * DimScale Then
+                        Dim fntOld As Font = fntBattery
                         fntBattery = New System.Drawing.Font(fntBattery.Name, 10 * DimScale, fntBattery.Style)
+                        fntOld.Dispose()
                     End If
                 End If
                 If Not BatteryBmp Is Nothing Then
